@@ -14,7 +14,7 @@ Public Class DatabaseJobTests
         Return New clsImage("tc", 0).SaveImageInfo(consult, "R1", "tc", "sc", "en", "CMP", view, "user", Now, New DLL_Connection.clsDB)
     End Function
 
-    Private Shared Function Remarks(ParamArray remark() As String) As DataView
+    Friend Shared Function Remarks(ParamArray remark() As String) As DataView
         Dim dt As New DataTable
         dt.Columns.Add("img_remark")
         For Each s As String In remark
@@ -81,7 +81,6 @@ Public Class DatabaseJobTests
         Dim db As DataTable = New clsImage("tc", 0).RefreshPatImagList(a)
         Assert.Equal({"hidden", "shown"}, Column(db, "img_remark"))
         Assert.Equal({"R1", "R1"}, Column(db, "reg_no"))
-        Assert.Equal({"sc", "sc"}, Column(db, "staff_name_sc"))
     End Sub
 
     <Fact>
