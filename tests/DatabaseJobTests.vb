@@ -14,10 +14,11 @@ Public Class DatabaseJobTests
         Return New clsImage("tc", 0).SaveImageInfo(consult, "R1", "tc", "sc", "en", "CMP", view, "user", Now, New DLL_Connection.clsDB)
     End Function
 
-    Friend Shared Function Remarks(ParamArray remark() As String) As DataView
+    ' A view of one column, a row per value.
+    Friend Shared Function Rows(ByVal column As String, ParamArray value() As String) As DataView
         Dim dt As New DataTable
-        dt.Columns.Add("img_remark")
-        For Each s As String In remark
+        dt.Columns.Add(column)
+        For Each s As String In value
             dt.Rows.Add(s)
         Next
         Return New DataView(dt)
@@ -25,21 +26,17 @@ Public Class DatabaseJobTests
 
     ' Stores detail rows as clsImage's saves do, through clsSQL and clsDB.
     Private Shared Sub SaveDetails(ByVal consult As String, ParamArray path() As String)
-        Dim dt As New DataTable
-        dt.Columns.Add("img_path")
-        For Each s As String In path
-            dt.Rows.Add(s)
-        Next
+        Dim view As DataView = Rows("img_path", path)
         For i As Integer = 0 To path.Length - 1
-            Assert.True(New DLL_Connection.clsDB().bExNonQuery(New DLL_SQL.clsSQL().frmConsultation_InsertImageDtl(consult, "staff", "CMP", New DataView(dt), i, "user", Now), True, "", ""))
+            Assert.True(New DLL_Connection.clsDB().bExNonQuery(New DLL_SQL.clsSQL().frmConsultation_InsertImageDtl(consult, "staff", "CMP", view, i, "user", Now), True, "", ""))
         Next
     End Sub
 
     <Fact>
     Public Sub RefreshPatImagList_returns_only_the_consultations_info_rows()
         Dim a As String = NewConsult(), b As String = NewConsult()
-        Assert.True(SaveInfo(a, Remarks("a1", "a2")))
-        Assert.True(SaveInfo(b, Remarks("b1")))
+        Assert.True(SaveInfo(a, Rows("img_remark", "a1", "a2")))
+        Assert.True(SaveInfo(b, Rows("img_remark", "b1")))
 
         Assert.Equal({"a1", "a2"}, Column(New clsImage("tc", 0).RefreshPatImagList(a), "img_remark"))
     End Sub
@@ -57,7 +54,7 @@ Public Class DatabaseJobTests
     Public Sub DeleteImage_deletes_both_tables_rows_of_the_consultation_only()
         Dim a As String = NewConsult(), b As String = NewConsult()
         For Each c As String In {a, b}
-            Assert.True(SaveInfo(c, Remarks("r1", "r2")))
+            Assert.True(SaveInfo(c, Rows("img_remark", "r1", "r2")))
             SaveDetails(c, "x\1.jpg", "x\2.jpg")
         Next
         Dim img As New clsImage("tc", 0)
@@ -73,7 +70,7 @@ Public Class DatabaseJobTests
     <Fact>
     Public Sub SaveImageInfo_clears_the_filter_and_stores_every_row()
         Dim a As String = NewConsult()
-        Dim view As DataView = Remarks("shown", "hidden")
+        Dim view As DataView = Rows("img_remark", "shown", "hidden")
         view.RowFilter = "img_remark = 'shown'"
 
         Assert.True(SaveInfo(a, view))
@@ -90,7 +87,7 @@ Public Class DatabaseJobTests
         Dim good As String = Environment.GetEnvironmentVariable("DB_CONNECTION")
         Environment.SetEnvironmentVariable("DB_CONNECTION", good & ";Database=no_such_database")
         Try
-            Assert.False(SaveInfo(NewConsult(), Remarks("r1", "r2")))
+            Assert.False(SaveInfo(NewConsult(), Rows("img_remark", "r1", "r2")))
             Assert.True(File.ReadAllLines(log).Length > before)
             Assert.False(New clsImage("tc", 0).DeleteImage(NewConsult(), New DLL_Connection.clsDB))
         Finally

@@ -58,7 +58,7 @@ Public Class FileJobTests
         PutTemp("TEMP-1.jpg", "TEMP-1(EDIT).jpg", "OLD-2.jpg", "TEMP-2(EDIT).jpg")
         Dim img As New clsImage("tc", 0)
 
-        Assert.True(img.Full_SaveImageInfo(c, "R1", "tc", "sc", "en", "CMP", DatabaseJobTests.Remarks("r1", "r2"), _
+        Assert.True(img.Full_SaveImageInfo(c, "R1", "tc", "sc", "en", "CMP", DatabaseJobTests.Rows("img_remark", "r1", "r2"), _
                                            Images("TEMP-1(EDIT).jpg", "", "TEMP-2(EDIT).jpg", "OLD-2.jpg"), "user", Now, False, New DLL_Connection.clsDB))
 
         Assert.Equal({"TEMP-1(EDIT).jpg", "TEMP-2(EDIT).jpg"}, Directory.GetFiles(root & "\Image\" & c).Select(Function(f) File.ReadAllText(f)).OrderBy(Function(s) s))
@@ -68,13 +68,14 @@ Public Class FileJobTests
 
     <Fact>
     Public Sub A_Type_1_Config_stores_under_the_share()
-        WriteConfig("1", root.TrimStart("/"c))
+        Dim share As String = root.TrimStart("/"c)
+        WriteConfig("1", share)
         PutTemp("TEMP-1.jpg")
 
         Assert.True(SaveDtl(Images("TEMP-1.jpg", "")))
 
         Assert.True(File.Exists(Final(c & "-1.jpg")))
-        Assert.Equal({"\\" & root.TrimStart("/"c) & "\Image\" & c & "\" & c & "-1.jpg"}, DatabaseJobTests.Column(New clsImage("tc", 0).GetImage(c), "img_path"))
+        Assert.Equal({"\\" & share & "\Image\" & c & "\" & c & "-1.jpg"}, DatabaseJobTests.Column(New clsImage("tc", 0).GetImage(c), "img_path"))
     End Sub
 
     <Theory>
