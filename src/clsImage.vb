@@ -248,6 +248,10 @@ Public Class clsImage
                 ' Rows whose file is missing keep their path untouched. For the others, e.g.
                 ' "...\TEMP\TEMP-1(EDIT).jpg" with consult "C001" ends as "...\C001\C001-1.jpg".
                 If File.Exists(vImage(i)("img_path")) Then
+                    ' The edited copy replaces its unedited file, as Rename fails when the target exists.
+                    If vImage(i)("img_path").ToString.IndexOf("(EDIT)") > -1 AndAlso File.Exists(Replace(vImage(i)("img_path"), "(EDIT)", "")) Then
+                        File.Delete(Replace(vImage(i)("img_path"), "(EDIT)", ""))
+                    End If
                     Rename(vImage(i)("img_path"), Replace(vImage(i)("img_path"), "(EDIT)", ""))
                     vImage(i)("img_path") = Replace(vImage(i)("img_path"), "(EDIT)", "")
                     Rename(vImage(i)("img_path"), Replace(vImage(i)("img_path"), "TEMP-", psConsultNo & "-"))

@@ -42,14 +42,15 @@ Public Class FileJobTests
     <Fact>
     Public Sub SaveImageDtl_names_the_files_after_the_consultation_and_moves_TEMP()
         WriteConfig("0", root & "\Store")
-        PutTemp("TEMP-1(EDIT).jpg", "TEMP-2.jpg")
+        PutTemp("TEMP-1(EDIT).jpg", "TEMP-2.jpg", "TEMP-4.jpg", "TEMP-4(EDIT).jpg")
 
-        Assert.True(SaveDtl(Images("TEMP-1(EDIT).jpg", "", "TEMP-2.jpg", "", "TEMP-3.jpg", "")))
+        Assert.True(SaveDtl(Images("TEMP-1(EDIT).jpg", "", "TEMP-2.jpg", "", "TEMP-3.jpg", "", "TEMP-4(EDIT).jpg", "")))
 
         Assert.Equal("TEMP-1(EDIT).jpg", File.ReadAllText(Final(c & "-1.jpg")))
         Assert.Equal("TEMP-2.jpg", File.ReadAllText(Final(c & "-2.jpg")))
+        Assert.Equal("TEMP-4(EDIT).jpg", File.ReadAllText(Final(c & "-4.jpg")))
         Assert.False(Directory.Exists(root & "\Image\TEMP"))
-        Assert.Equal({Final(c & "-1.jpg"), Final(c & "-2.jpg"), Final("TEMP-3.jpg")}, DatabaseJobTests.Column(New clsImage("tc", 0).GetImage(c), "img_path"))
+        Assert.Equal({Final(c & "-1.jpg"), Final(c & "-2.jpg"), Final(c & "-4.jpg"), Final("TEMP-3.jpg")}, DatabaseJobTests.Column(New clsImage("tc", 0).GetImage(c), "img_path"))
     End Sub
 
     <Fact>
