@@ -21,7 +21,7 @@ Public Class clsImage
     Private encryptKey As String = "mitatro_free"
     Private cSelectForeColor As Color = Color.LightSalmon
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
 #End Region
 
