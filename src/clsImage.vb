@@ -341,8 +341,7 @@ Public Class clsImage
                         Case 0
                             ' Drops the last path segment, e.g. "D:\Data\Store" gives "D:\Data". A
                             ' Source with no backslash makes Substring throw, which ends in "".
-                            sFNet = sFNet.Substring(0, sFNet.LastIndexOf("\"))
-                            Return sFNet
+                            Return sFNet.Substring(0, sFNet.LastIndexOf("\"))
                         Case 1
                             ' Source is stored without the leading "\\" of a UNC share path.
                             Return "\\" & sFNet
