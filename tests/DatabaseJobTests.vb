@@ -1,4 +1,4 @@
-' Jobs 1 to 4 of clsImage against the database named by DB_CONNECTION.
+' clsImage's reads, deletes and info saves against the database named by DB_CONNECTION.
 <Collection("clsImage")>
 Public Class DatabaseJobTests
 

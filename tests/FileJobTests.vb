@@ -1,4 +1,4 @@
-' Jobs 5 and 6 of clsImage: real files under a temporary root, named by the Config under $HOME.
+' clsImage's file saves: real files under a temporary root, named by the Config under $HOME.
 <Collection("clsImage")>
 Public Class FileJobTests
 
